@@ -18,6 +18,7 @@ Public Class STFileList
 
     Shared Function GetList() As STFileList
         Me_class = New STFileList()
+        HashList.Clear()
         Return Me_class
     End Function
     Public Sub AddFile(sFile As String)
@@ -53,6 +54,9 @@ Public Class STFileList
         If (newItemIndex > oriItemIndex) Then newItemIndex -= 1
         If (newItemIndex < 0) Then newItemIndex = 0
         Me_class.Insert(newItemIndex, CType(oriItem, STFile))
+        ' RemoveAt dropped the path from HashList: it goes back at the same place, so HashList
+        ' keeps the list's order.
+        HashList.Insert(newItemIndex, oriItem.File.ToLower())
         Return
     End Sub
     Public Property SupportedFileTypes As String()

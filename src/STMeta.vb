@@ -94,14 +94,19 @@ Public Class STMeta
             ' PropertyChanged when values arrive.
             Task.Factory.StartNew(Sub() Me.LoadMetadata(False))
         Else
-            RunAndWait(ApplicationPath() & "\exiftool.exe", "-s " & Chr(34) & m_File.File & Chr(34))
-            Dim theText As String = RunAndWaitOutput
-            ' If no output is captured, the tool is run one more time before falling back to
-            ' empty text.
-            If theText Is Nothing Then
-                RunAndWait(ApplicationPath() & "\exiftool.exe", "-s " & Chr(34) & m_File.File & Chr(34))
+            Dim theText As String
+            ' RunAndWaitOutput is shared, so one load at a time runs the tool and reads it. -t
+            ' prints each tag as its description, a tab and its value.
+            SyncLock GetType(STMeta)
+                RunAndWait(ApplicationPath() & "\exiftool.exe", "-t " & Chr(34) & m_File.File & Chr(34))
                 theText = RunAndWaitOutput
-            End If
+                ' If no output is captured, the tool is run one more time before falling back to
+                ' empty text.
+                If theText Is Nothing Then
+                    RunAndWait(ApplicationPath() & "\exiftool.exe", "-t " & Chr(34) & m_File.File & Chr(34))
+                    theText = RunAndWaitOutput
+                End If
+            End SyncLock
             If theText Is Nothing Then theText = String.Empty
             theText = theText.Trim
             theText = Replace(theText, "[Unknown video stream type]", String.Empty)
@@ -111,7 +116,9 @@ Public Class STMeta
             theText = Replace(theText, "’", SingleQuotes)
             theText = Replace(theText, "‘", SingleQuotes)
             theText = Replace(theText, "`", SingleQuotes)
-            theText = Replace(theText, Chr(10), String.Empty)
+            ' Each line becomes a "~"-delimited "Description:value" entry for OtherField.
+            theText = Replace(theText, Chr(10), "~")
+            theText = Replace(theText, Chr(9), ":")
 
             Try
                 ' When both "[MPEG]" and "[AAC]" appear and the extension is not in
@@ -127,7 +134,7 @@ Public Class STMeta
 
             Dim FileMediaType As String = String.Empty
 
-            ' Classification by extension takes priority. The tool's "File Type" is used only
+            ' Classification by extension takes priority. The tool's "MIME Type" is used only
             ' for other extensions, keeping the part before "/" in lower case; for example,
             ' "video/x" gives "video".
             If m_File.FileExtension <> String.Empty Then
@@ -138,7 +145,7 @@ Public Class STMeta
                 ElseIf IsFileTypeDocument(m_File.FileExtension) = True Then
                     FileMediaType = "document"
                 Else
-                    FileMediaType = OtherField("File Type")
+                    FileMediaType = OtherField("MIME Type")
                     If FileMediaType.Contains("/") Then FileMediaType = Split(FileMediaType, "/")(0).ToLower
                 End If
             End If
@@ -179,12 +186,14 @@ Public Class STMeta
                 DateToUse = dtime.ToString("yyyy:MM:dd")
             End If
 
-            ' Plus, minus and slash become colons, so all parts split on one separator. Parts
-            ' 0 to 5 are read as year, month, day, hour, minute and second. CInt and New
-            ' DateTime throw on parts that are missing, non-numeric or out of range.
-            DateToUse = System.Text.RegularExpressions.Regex.Replace(DateToUse, "[\+\-/]", ":")
+            ' Plus, minus, slash, space and Z become colons, so all parts split on one
+            ' separator. Parts 0 to 5 are read as year, month, day, hour, minute and second, and
+            ' missing parts count as 0. CInt and New DateTime throw on parts that are
+            ' non-numeric or out of range.
+            DateToUse = System.Text.RegularExpressions.Regex.Replace(DateToUse, "[\+\-/ Z]", ":")
 
             Dim ExifDate As String() = Split(DateToUse, ":")
+            ReDim Preserve ExifDate(5)
             Dim ThatDate As DateTime = New DateTime(CInt(ExifDate(0)), CInt(ExifDate(1)), CInt(ExifDate(2)), CInt(ExifDate(3)), CInt(ExifDate(4)), CInt(ExifDate(5)))
             ' The date is stored as "yyyy-MM-dd" and the time as 24-hour "HH:mm"; for example,
             ' 2:07 pm becomes "14:07".
@@ -347,7 +356,7 @@ Public Class STMeta
         Set(ByVal value As String)
             If m_SongYear <> value Then
                 m_SongYear = value
-                OnPropertyChanged("Category")
+                OnPropertyChanged("SongYear")
             End If
         End Set
     End Property
@@ -360,7 +369,7 @@ Public Class STMeta
         Set(ByVal value As String)
             If m_SongAlbum <> value Then
                 m_SongAlbum = value
-                OnPropertyChanged("Category")
+                OnPropertyChanged("SongAlbum")
             End If
         End Set
     End Property
@@ -373,7 +382,7 @@ Public Class STMeta
         Set(ByVal value As String)
             If m_SongTitle <> value Then
                 m_SongTitle = value
-                OnPropertyChanged("Category")
+                OnPropertyChanged("SongTitle")
             End If
         End Set
     End Property
@@ -386,7 +395,7 @@ Public Class STMeta
         Set(ByVal value As String)
             If m_SongTrack <> value Then
                 m_SongTrack = value
-                OnPropertyChanged("Category")
+                OnPropertyChanged("SongTrack")
             End If
         End Set
     End Property
@@ -399,7 +408,7 @@ Public Class STMeta
         Set(ByVal value As String)
             If m_SongGenre <> value Then
                 m_SongGenre = value
-                OnPropertyChanged("Category")
+                OnPropertyChanged("SongGenre")
             End If
         End Set
     End Property
@@ -503,7 +512,7 @@ Public Class STMeta
         Set(ByVal value As String)
             If m_MediaType <> value Then
                 m_MediaType = value
-                OnPropertyChanged("AllTags")
+                OnPropertyChanged("MediaType")
             End If
         End Set
     End Property
@@ -516,7 +525,7 @@ Public Class STMeta
         Set(ByVal value As String)
             If m_TextDump <> value Then
                 m_TextDump = value
-                OnPropertyChanged("AllTags")
+                OnPropertyChanged("TextDump")
             End If
         End Set
     End Property
