@@ -22,6 +22,7 @@ Public Class STMeta
     Private m_CreatedTime As String
     Private m_MediaType As String
     Private m_TextDump As String = String.Empty
+    Private Shared ReadOnly ToolLock As New Object
 
     Public Sub New(ByVal inFile As Object)
         ' inFile must be an STFile; DirectCast throws InvalidCastException for any other type.
@@ -97,7 +98,7 @@ Public Class STMeta
             Dim theText As String
             ' RunAndWaitOutput is shared, so one load at a time runs the tool and reads it. -t
             ' prints each tag as its description, a tab and its value.
-            SyncLock GetType(STMeta)
+            SyncLock ToolLock
                 RunAndWait(ApplicationPath() & "\exiftool.exe", "-t " & Chr(34) & m_File.File & Chr(34))
                 theText = RunAndWaitOutput
                 ' If no output is captured, the tool is run one more time before falling back to
