@@ -92,6 +92,8 @@ Public Class STFileList
     Public Sub RemoveFile(sFile As String)
         Dim item As String = sFile.ToLower()
         Dim index As Long = HashList.IndexOf(item)
+        ' A file that is not in the list is left alone, as Remove leaves an unknown item.
+        If (index < 0) Then Return
         MyBase.RemoveAt(index)
         HashList.Remove(item)
     End Sub

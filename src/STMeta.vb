@@ -40,7 +40,7 @@ Public Class STMeta
 
         ' A name of the form "Section|Name" limits the search to one block: the text from the
         ' first "<Section" up to the next "<". For example, "Song Meta|Song Artist" searches
-        ' only the audio block that LoadMetadata writes under "<Song Meta:".
+        ' from the audio block that LoadMetadata writes under "<Song Meta:" onward.
         If useFieldName.Contains("|") Then
             FieldSection = useFieldName.Substring(0, useFieldName.IndexOf("|"))
             useFieldName = useFieldName.Substring(useFieldName.IndexOf("|") + 1)
@@ -95,6 +95,8 @@ Public Class STMeta
             ' PropertyChanged when values arrive.
             Task.Factory.StartNew(Sub() Me.LoadMetadata(False))
         Else
+            ' Set during this run as well, so the getters that it calls start no second load.
+            LoadingMetadata = True
             Dim theText As String
             ' RunAndWaitOutput is shared, so one load at a time runs the tool and reads it. -t
             ' prints each tag as its description, a tab and its value.
@@ -171,6 +173,9 @@ Public Class STMeta
             If DateToUse = String.Empty Then DateToUse = OtherField("Content Create Date")
             If DateToUse = String.Empty Then DateToUse = OtherField("Date/Time Original")
             If DateToUse = String.Empty Then DateToUse = OtherField("Create Date")
+            ' exiftool shows a date that was never set as "0000:00:00 00:00:00"; it counts as
+            ' none, so the file's own date is used.
+            If DateToUse.StartsWith("0000:00:00") Then DateToUse = String.Empty
             If DateToUse = String.Empty Then DateToUse = OtherField("File Modification Date/Time")
             If DateToUse = String.Empty Then DateToUse = OtherField("")
 
@@ -280,40 +285,41 @@ Public Class STMeta
 
             Me.CollectionNumber = FieldToUse
 
-            ' Each summary entry is "<Name:" followed by a value and "~". The "<" marks where
-            ' an OtherField section ends, and the "~" becomes the value delimiter.
+            ' Each summary entry is "Name:" followed by a value and "~", like the tool's own
+            ' entries. Only "<Song Meta:" starts with "<": it opens the section that OtherField
+            ' searches for "Song Meta|Name", which runs up to the next "<".
             OutString += "~"
-            OutString += "<Creator:"
+            OutString += "Creator:"
             OutString += Creator & "~"
-            OutString += "<Creation Date:"
+            OutString += "Creation Date:"
             OutString += CreatedDate & "~"
-            OutString += "<Creation Time:"
+            OutString += "Creation Time:"
             OutString += CreatedTime & "~"
-            OutString += "<Title:"
+            OutString += "Title:"
             OutString += Title & "~"
-            OutString += "<Group:"
+            OutString += "Group:"
             OutString += Group & "~"
-            OutString += "<Category:"
+            OutString += "Category:"
             OutString += Category & "~"
-            OutString += "<Collection Number:"
+            OutString += "Collection Number:"
             OutString += CollectionNumber & "~"
-            OutString += "<Media Type:"
+            OutString += "Media Type:"
             OutString += MediaType & "~"
             If MediaType = "audio" Then
-                OutString += "<Song Meta:"
-                OutString += "<Song Artist:"
+                OutString += "<Song Meta:~"
+                OutString += "Song Artist:"
                 OutString += SongArtist & "~"
-                OutString += "<Song Album:"
+                OutString += "Song Album:"
                 OutString += SongAlbum & "~"
-                OutString += "<Song Track:"
+                OutString += "Song Track:"
                 OutString += SongTrack & "~"
                 ' This repeats the "Title" key, but an unsectioned "Title" lookup finds the
                 ' general Title written earlier. Reaching this one needs "Song Meta|Title".
-                OutString += "<Title:"
+                OutString += "Title:"
                 OutString += SongTitle & "~"
-                OutString += "<Song Genre:"
+                OutString += "Song Genre:"
                 OutString += SongGenre & "~"
-                OutString += "<Song Year:"
+                OutString += "Song Year:"
                 OutString += SongYear & "~"
             End If
 

@@ -96,6 +96,7 @@ Public Class STFileListTests
         list.Remove(list(0))
         list.RemoveAt(0)
         list.RemoveFile("C")
+        list.RemoveFile("missing")
         Assert.Equal({"d"}, Paths(list))
         list.AddFile("a")
         list.AddFile("b")

@@ -82,12 +82,10 @@ Public Class STMetaTests
     End Sub
 
     <Fact>
-    Sub OtherField_FindsAToolEntry_InTheWholeTextOrInOneSection()
+    Sub OtherField_FindsASummaryOrToolEntry_InTheWholeTextOrInOneSection()
         Dim meta = Load(Song())
-        Assert.Equal("MP3", meta.OtherField("File Type"))
-        ' Song Year is the last summary entry: its section runs on through the tool's output.
-        Assert.Equal("MP3", meta.OtherField("Song Year|File Type"))
-        Assert.Equal("", meta.OtherField("Song Artist|File Type"))
+        Assert.Equal({"audio", "Ann Artist", "MP3"}, {meta.OtherField("Media Type"), meta.OtherField("Creator"), meta.OtherField("File Type")})
+        Assert.Equal({"Ann Artist", ""}, {meta.OtherField("Song Meta|Song Artist"), meta.OtherField("Song Meta|Creator")})
         Assert.Equal("", meta.OtherField("No Such Section|File Type"))
     End Sub
 
@@ -112,6 +110,11 @@ Public Class STMetaTests
         IO.File.SetLastWriteTime(file, New DateTime(2019, 7, 8, 9, 10, 11))
         Dim meta = Load(file)
         Assert.Equal({"2019-07-08", "09:10"}, {meta.CreatedDate, meta.CreatedTime})
+        ' A Modify Date that was never set is passed over for the file's date as well.
+        Dim file2 = Photo()
+        RunAndWait(ApplicationPath() & "\exiftool.exe", "-overwrite_original ""-ModifyDate#=0000:00:00 00:00:00"" " & file2)
+        IO.File.SetLastWriteTime(file2, New DateTime(2019, 7, 8, 9, 10, 11))
+        Assert.Equal("2019-07-08", Load(file2).CreatedDate)
         meta = Load(Path.Combine(Folder, "missing.mp3"))
         Assert.Equal({"audio", DateTime.Now.ToString("yyyy-MM-dd")}, {meta.MediaType, meta.CreatedDate})
     End Sub
@@ -129,7 +132,7 @@ Public Class STMetaTests
         For Each meta In metas
             Dim notYet = meta.MediaType
         Next
-        Assert.True(SpinWait.SpinUntil(Function() metas.All(Function(meta) meta.TextDump.Contains("<Media Type:")), 30000))
+        Assert.True(SpinWait.SpinUntil(Function() metas.All(Function(meta) meta.TextDump.Contains("~Media Type:")), 30000))
         For i = 0 To metas.Length - 1
             Assert.Contains("~File Name:f" & (i + 1) & ".txt~", metas(i).TextDump)
         Next

@@ -55,7 +55,7 @@ Partial Public NotInheritable Class System
     ''' </summary>
     Public Shared Function ApplicationPath() As String
         'C:\PROGRAM FILES\YOURPROGRAM\
-        Return AppDomain.CurrentDomain.BaseDirectory.Trim("\"c)
+        Return AppDomain.CurrentDomain.BaseDirectory.TrimEnd("\"c)
     End Function
 
     Public Shared Function GetFileName(sFile As String) As String
