@@ -108,7 +108,7 @@ Public Class STFileList
         dispatcherTimer.Start()
     End Sub
     Private Sub dispatcherTimer_Tick(sender As Object, e As EventArgs)
-        Call New WorkCallback(AddressOf OnDouble).Invoke()
+        Call New Action(AddressOf OnDouble).Invoke()
     End Sub
     Private Sub OnDouble()
         ' Stopping here makes the event fire once per burst instead of every 200 ms.
