@@ -108,9 +108,9 @@ Public Class STFileList
         dispatcherTimer.Start()
     End Sub
     Private Sub dispatcherTimer_Tick(sender As Object, e As EventArgs)
-        Call New Action(AddressOf OnDouble).Invoke()
+        Call New Action(AddressOf OnFileCollectionChanged).Invoke()
     End Sub
-    Private Sub OnDouble()
+    Private Sub OnFileCollectionChanged()
         ' Stopping here makes the event fire once per burst instead of every 200 ms.
         dispatcherTimer.Stop()
 
