@@ -47,13 +47,13 @@ Public Class STFileList
         End If
     End Sub
     Public Sub MoveItem_To(oriItemIndex, newItemIndex)
-        Dim oriItem As Object = Me_class(oriItemIndex)
+        Dim oriItem As STFile = Me_class(oriItemIndex)
         Me_class.RemoveAt(oriItemIndex)
         ' After the removal, items past the original position shift down by one, so a later target
         ' is reduced: moving item 1 to 4 inserts at 3.
         If (newItemIndex > oriItemIndex) Then newItemIndex -= 1
         If (newItemIndex < 0) Then newItemIndex = 0
-        Me_class.Insert(newItemIndex, CType(oriItem, STFile))
+        Me_class.Insert(newItemIndex, oriItem)
         ' RemoveAt dropped the path from HashList: it goes back at the same place, so HashList
         ' keeps the list's order.
         HashList.Insert(newItemIndex, oriItem.File.ToLower())
