@@ -88,15 +88,15 @@ Partial Public NotInheritable Class System
         End If
         Return sPath & Guid.NewGuid().ToString() & "." & Extension
     End Function
-    Public Shared Function IsFileTypeAudio(p1 As String) As Boolean
-        Return AudioFileTypes.Contains(p1)
+    Public Shared Function IsFileTypeAudio(sExtension As String) As Boolean
+        Return AudioFileTypes.Contains(sExtension)
     End Function
 
-    Public Shared Function IsFileTypePhoto(p1 As String) As Boolean
-        Return PhotoFileTypes.Contains(p1)
+    Public Shared Function IsFileTypePhoto(sExtension As String) As Boolean
+        Return PhotoFileTypes.Contains(sExtension)
     End Function
-    Public Shared Function IsFileTypeDocument(p1 As String) As Boolean
-        Return DocumentFileTypes.Contains(p1)
+    Public Shared Function IsFileTypeDocument(sExtension As String) As Boolean
+        Return DocumentFileTypes.Contains(sExtension)
     End Function
 
 End Class
