@@ -42,9 +42,8 @@ Partial Public NotInheritable Class System
     ''' </summary>
     Public Shared Function PathDiff(sInA As String, sInB As String) As String()
         Dim sFolder As String = sInA.Substring(0, sInA.LastIndexOf("\"c) + 1)
-        Dim s_ As String() = {Replace(sInA, sFolder, String.Empty), sInB, sFolder}
         If (sInB.Contains(sFolder)) Then Return {Replace(sInA, sFolder, String.Empty), Replace(sInB, sFolder, String.Empty), sFolder}
-        Return s_
+        Return {Replace(sInA, sFolder, String.Empty), sInB, sFolder}
     End Function
     Public Shared Function ApplicationExeName() As String
         'YOURPROGRAM.EXE
