@@ -53,7 +53,7 @@ Partial Public NotInheritable Class System
     ''' The result has no trailing backslash, unlike GetFilePath.
     ''' </summary>
     Public Shared Function ApplicationPath() As String
-        'C:\PROGRAM FILES\YOURPROGRAM\
+        'C:\PROGRAM FILES\YOURPROGRAM
         Return AppDomain.CurrentDomain.BaseDirectory.TrimEnd("\"c)
     End Function
 
