@@ -181,15 +181,13 @@ Public Class STMeta
 
             If DateToUse = String.Empty Then
                 ' With no date field at all, today's date is used.
-                Dim dtime As DateTime = DateTime.Now
-                DateToUse = dtime.ToString("yyyy:MM:dd")
+                DateToUse = DateTime.Now.ToString("yyyy:MM:dd")
             End If
 
             ' A four-character value is read as a year and becomes 1 January; for example,
             ' "1999" becomes "1999:01:01".
             If DateToUse.Length = 4 Then
-                Dim dtime As DateTime = New DateTime(CInt(DateToUse), 1, 1)
-                DateToUse = dtime.ToString("yyyy:MM:dd")
+                DateToUse = New DateTime(CInt(DateToUse), 1, 1).ToString("yyyy:MM:dd")
             End If
 
             ' Plus, minus, slash, space and Z become colons, so all parts split on one
